@@ -108,4 +108,25 @@ Public Class PromoReportTests
         Assert.Equal({"0|-|Open item|3", "30|C01|Coffee|8", "40|C01|Coffee|6"}, Rows(PromotionData, "PromotionID", "ProductCode", "ProductName", "Discount"))
     End Sub
 
+    <Fact>
+    Public Sub ProductGroupReportSumsEachPromotionPerShopAndGroup()
+        Bill(1, 1, "2026-12-01", 10, 0) : Line(1, 1, 1, 50, 50, 1, 0, 0, 10, 0, 0, 0, 0, 0, 0)
+        Bill(2, 1, "2026-12-01", 10, 0) : Line(2, 2, 1, 50, 50, 1, 0, 0, 5, 0, 0, 0, 0, 0, 0)
+        Bill(3, 2, "2026-12-01", 10, 0) : Line(3, 1, 1, 50, 50, 1, 0, 0, 3, 0, 0, 0, 0, 0, 0)
+
+        Assert.Equal("Success", Report.PromotionDiscountReport(SummaryPromotion, 2, dtTable, PromotionData, "", "", 0, 1, 0, objCnn))
+        Assert.Equal({"1|Member|Drinks|10", "1|Member|Food|5", "2|Member|Drinks|3"}, Rows(PromotionData, "ShopID", "PromotionName", "ProductGroupName", "Discount"))
+    End Sub
+
+    <Fact>
+    Public Sub NineArgumentReportPutsCouponsUnderTheBillsPayByVoucherGroupAndDropsItsWorkTables()
+        Bill(1, 1, "2026-12-01", 0, 0) : Line(1, 1, 1, 50, 50, 1, 0, 0, 0, 0, 8, 0, 0, 0, 0)
+        Insert("insert into PayByVoucher values (1,1,4,?)", 30)
+
+        Assert.Equal("Success", Report.PromotionDiscountReport(1, dtTable, PromotionData, "", "", 0, 2, 0, objCnn))
+        Assert.Equal({"1|Coupon|Kafae|8"}, Rows(PromotionData, "ShopID", "PromotionName", "ProductName", "Discount"))
+        Dim objCmd As New Odbc.OdbcCommand("select count(*) from information_schema.tables where table_schema=database() and table_name like 'dummypromotion%'", objCnn)
+        Assert.Equal(0L, CLng(objCmd.ExecuteScalar()))
+    End Sub
+
 End Class
