@@ -19,7 +19,7 @@ Public Class PromoReport
         Dim GetDiscount As Double
         Dim getRevenue As String
         Dim sumAmount As Double, sumDiscount As Double, TempDiscount As Double, sumAllDiscount As Double
-        Dim PaidByCash As DataTable, PaidByCredit As DataTable
+        Dim PaidByVoucher As DataTable, PaidByCredit As DataTable
         Dim ProductName As String
 
         Dim wPref As New CPreferences
@@ -205,7 +205,7 @@ Public Class PromoReport
         Dim GetDiscount As Double
         Dim getRevenue As String
         Dim sumAmount As Double, sumDiscount As Double, TempDiscount As Double, sumAllDiscount As Double
-        Dim PaidByCash As DataTable, PaidByCredit As DataTable
+        Dim PaidByVoucher As DataTable, PaidByCredit As DataTable
         Dim ProductName As String
 
         Dim wPref As New CPreferences
@@ -270,17 +270,17 @@ Public Class PromoReport
             End If
 
             If dtTable.Rows(Y).Item("CouponDiscount") <> 0 Then
-                PaidByCash = objDB.List("select * from PayByVoucher where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND TypeID=4", objCnn)
-                If PaidByCash.Rows.Count > 0 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByCash.Rows(0).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & dtTable.Rows(Y).Item("CouponDiscount").ToString & ")", objCnn)
+                PaidByVoucher = objDB.List("select * from PayByVoucher where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND TypeID=4", objCnn)
+                If PaidByVoucher.Rows.Count > 0 Then
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByVoucher.Rows(0).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & dtTable.Rows(Y).Item("CouponDiscount").ToString & ")", objCnn)
                     SumDisc = SumDisc + dtTable.Rows(Y).Item("CouponDiscount")
                 End If
             End If
 
             If dtTable.Rows(Y).Item("VoucherDiscount") <> 0 Then
-                PaidByCash = objDB.List("select * from PayByVoucher where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND TypeID=5", objCnn)
-                If PaidByCash.Rows.Count > 0 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByCash.Rows(0).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & dtTable.Rows(Y).Item("VoucherDiscount").ToString & ")", objCnn)
+                PaidByVoucher = objDB.List("select * from PayByVoucher where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND TypeID=5", objCnn)
+                If PaidByVoucher.Rows.Count > 0 Then
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByVoucher.Rows(0).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & dtTable.Rows(Y).Item("VoucherDiscount").ToString & ")", objCnn)
                     SumDisc = SumDisc + dtTable.Rows(Y).Item("VoucherDiscount")
                 End If
             End If
@@ -347,7 +347,7 @@ Public Class PromoReport
         Dim GetDiscount As Double
         Dim getRevenue As String
         Dim sumAmount As Double, sumDiscount As Double, TempDiscount As Double, sumAllDiscount As Double
-        Dim PaidByCash As DataTable, PaidByCredit As DataTable
+        Dim PaidByVoucher As DataTable, PaidByCredit As DataTable
         Dim ProductName As String
 
         Dim wPref As New CPreferences
@@ -412,21 +412,21 @@ Public Class PromoReport
             End If
 
             If dtTable.Rows(Y).Item("CouponDiscount") <> 0 Then
-                PaidByCash = objDB.List("select * from orderpromotiondiscountdetail where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND OrderDetailID=" & dtTable.Rows(Y).Item("OrderDetailID").ToString & " AND TypeID=4", objCnn)
-                If PaidByCash.Rows.Count > 0 Then
-                    For z = 0 To PaidByCash.Rows.Count - 1
-                        objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByCash.Rows(z).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & PaidByCash.Rows(z).Item("DiscountPrice").ToString & ")", objCnn)
-                        SumDisc = SumDisc + PaidByCash.Rows(z).Item("DiscountPrice")
+                PaidByVoucher = objDB.List("select * from orderpromotiondiscountdetail where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND OrderDetailID=" & dtTable.Rows(Y).Item("OrderDetailID").ToString & " AND TypeID=4", objCnn)
+                If PaidByVoucher.Rows.Count > 0 Then
+                    For z = 0 To PaidByVoucher.Rows.Count - 1
+                        objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByVoucher.Rows(z).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & PaidByVoucher.Rows(z).Item("DiscountPrice").ToString & ")", objCnn)
+                        SumDisc = SumDisc + PaidByVoucher.Rows(z).Item("DiscountPrice")
                     Next
                 End If
             End If
 
             If dtTable.Rows(Y).Item("VoucherDiscount") <> 0 Then
-                PaidByCash = objDB.List("select * from orderpromotiondiscountdetail where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND OrderDetailID=" & dtTable.Rows(Y).Item("OrderDetailID").ToString & " AND TypeID=5", objCnn)
-                If PaidByCash.Rows.Count > 0 Then
-                    For z = 0 To PaidByCash.Rows.Count - 1
-                        objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByCash.Rows(z).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & PaidByCash.Rows(z).Item("DiscountPrice").ToString & ")", objCnn)
-                        SumDisc = SumDisc + PaidByCash.Rows(z).Item("DiscountPrice")
+                PaidByVoucher = objDB.List("select * from orderpromotiondiscountdetail where TransactionID=" & dtTable.Rows(Y).Item("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(Y).Item("ComputerID").ToString & " AND OrderDetailID=" & dtTable.Rows(Y).Item("OrderDetailID").ToString & " AND TypeID=5", objCnn)
+                If PaidByVoucher.Rows.Count > 0 Then
+                    For z = 0 To PaidByVoucher.Rows.Count - 1
+                        objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(Y).Item("ShopID").ToString & "," & PaidByVoucher.Rows(z).Item("PriceGroupID").ToString & "," & dtTable.Rows(Y).Item("ProductID").ToString & ",'" & Replace(dtTable.Rows(Y).Item("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(Y).Item(ProductName), "'", "''").ToString & "'," & dtTable.Rows(Y).Item("Amount").ToString & "," & CostperUnit.ToString & "," & PaidByVoucher.Rows(z).Item("DiscountPrice").ToString & ")", objCnn)
+                        SumDisc = SumDisc + PaidByVoucher.Rows(z).Item("DiscountPrice")
                     Next
                 End If
             End If
